@@ -88,7 +88,7 @@ Public Class Form1
         ' --- Header Panel ------------------------------------------------------------------
         Dim header As New Panel() With {
             .Dock = DockStyle.Top,
-            .Height = 62,
+            .Height = 84,
             .Padding = New Padding(10),
             .BackColor = Color.FromArgb(225, 204, 169)
         }
@@ -137,8 +137,10 @@ Public Class Form1
         lblClicks = New Label() With {.AutoSize = True, .Font = uiFont}
         lblBonus = New Label() With {.AutoSize = True, .Font = uiLabelFont}
         lblBonus.ForeColor = Color.DarkGreen
+        ' UpdateDifficultyDisplay finds this label by its "Difficulty" text.
+        Dim lblDifficulty As New Label() With {.AutoSize = True, .Font = uiFont, .Text = "Difficulty x1.00"}
 
-        rightFlow.Controls.AddRange({lblTime, lblScore, lblLeft, lblClicks, lblBonus})
+        rightFlow.Controls.AddRange({lblTime, lblScore, lblLeft, lblClicks, lblBonus, lblDifficulty})
 
         ' --- Main Game Area ---------------------------------------------------------------
         gameArea = New Panel() With {
@@ -271,6 +273,7 @@ Public Class Form1
         gameTimer.Stop()
         remainingClicks = maxClicks
         UpdateAllDisplays()
+        UpdateDifficultyDisplay()
         gameArea.Invalidate()
     End Sub
 
@@ -574,6 +577,7 @@ Public Class Form1
                 pulseIncreasing = True
                 bonusPulseStep = 150
                 bonusPulseTimer.Start()
+                bonusFlashTimer.Start()
             End If
         Else
             lblBonus.ForeColor = Color.DarkGreen

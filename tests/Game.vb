@@ -78,13 +78,20 @@ Friend NotInheritable Class Game
 
     ''' <summary>Clicks the dig area at a point of its own.</summary>
     Public Sub Dig(at As Point)
-        GetType(Control).GetMethod("OnMouseClick", Hidden).Invoke(Field(Of Panel)("gameArea"), {New MouseEventArgs(MouseButtons.Left, 1, at.X, at.Y, 0)})
+        GetType(Control).GetMethod("OnMouseClick", Hidden).Invoke(Field(Of Panel)("_gameArea"), {New MouseEventArgs(MouseButtons.Left, 1, at.X, at.Y, 0)})
     End Sub
 
-    ''' <summary>Lets the game clock tick the given number of seconds.</summary>
-    Public Sub Tick(seconds As Integer)
-        For i = 1 To seconds
-            GetType(Timer).GetMethod("OnTick", Hidden).Invoke(Field(Of Timer)("gameTimer"), {EventArgs.Empty})
+    ''' <summary>Lets one of Form1's timers tick, the game clock once a second.</summary>
+    Public Sub Fire(timer As String, Optional times As Integer = 1)
+        For i = 1 To times
+            GetType(Timer).GetMethod("OnTick", Hidden).Invoke(Field(Of Timer)(timer), {EventArgs.Empty})
+        Next
+    End Sub
+
+    ''' <summary>Digs at each treasure of the level in turn.</summary>
+    Public Sub ClearLevel()
+        For Each t In Field(Of List(Of Point))("treasures").ToList()
+            Dig(t)
         Next
     End Sub
 
