@@ -1,11 +1,15 @@
 Public Class ClockTests
     <Fact>
-    Public Sub BonusFlashesAndPulsesUnder1000UntilReset()
+    Public Sub ClockCountsAndTheBonusFlashesAndPulsesUnder1000UntilReset()
         Using g As New Game()
             Dim flash = g.Field(Of Timer)("bonusFlashTimer")
             Dim pulse = g.Field(Of Timer)("bonusPulseTimer")
             g.Press("Bury")
-            g.Fire("gameTimer", 27)
+            For seconds = 1 To 27
+                g.Fire("gameTimer")
+                Assert.Equal($"Time: {seconds}s", g.Text("Time"))
+                Assert.Equal($"Bonus: {CInt(4000 * Math.Exp(-seconds / 20))}", g.Text("Bonus"))
+            Next
             Assert.Equal("Bonus: 1037", g.Text("Bonus"))
             Assert.False(flash.Enabled Or pulse.Enabled)
             g.Fire("gameTimer")

@@ -6,15 +6,20 @@ Imports System.Reflection
 ''' Starts the real Form1 the way the program's application framework creates it, in a working
 ''' folder of its own, and answers each modal dialog it opens: a message box with the next queued
 ''' reply (or its only button), the name prompt with the next queued reply (or its default), and
-''' any other window through Inspect before it is closed. Shown keeps "caption: text" of each.
+''' any other window by closing it; Inspect sees each dialog first. Shown keeps "caption: text" of
+''' each. The game clock ticks only when the test fires it.
 ''' </summary>
 Friend NotInheritable Class Game
     Implements IDisposable
 
     Private Const Hidden As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
 
+    ''' <summary>Treasures lie at x 50 and more and y 20 and more, so this point is out of every
+    ''' hit range under 50.</summary>
+    Public Shared ReadOnly Away As New Point(2, 2)
+
     Public ReadOnly Window As Form1
-    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Public ReadOnly Shown As New List(Of String)
     Public ReadOnly Replies As New Queue(Of String)
     Public Inspect As Action(Of Form)
@@ -22,6 +27,7 @@ Friend NotInheritable Class Game
     Private ReadOnly answerer As New Timer() With {.Interval = 30}
     Private ReadOnly answered As New HashSet(Of Form)
     Private ReadOnly oldFolder As String = Environment.CurrentDirectory
+    Private failure As Exception
 
     Public Sub New(Optional keepSettings As Boolean = False)
         Directory.CreateDirectory(Folder)
@@ -38,6 +44,7 @@ Friend NotInheritable Class Game
         Window = CType(app.GetType().GetProperty("MainForm", Hidden).GetValue(app), Form1)
         Window.Show()
         Application.DoEvents()
+        Field(Of Timer)("gameTimer").Interval = Integer.MaxValue
     End Sub
 
     Public Shared ReadOnly Property UserSettings As ApplicationSettingsBase
@@ -106,6 +113,12 @@ Friend NotInheritable Class Game
     End Sub
 
     Private Sub Reply(f As Form, isMessage As Boolean)
+        ' A failure here must not leave the dialog open, or the test would wait forever.
+        Try
+            Inspect?.Invoke(f)
+        Catch ex As Exception
+            failure = ex
+        End Try
         Dim buttons = f.Controls.OfType(Of Button)().ToList()
         Dim prompt = f.Controls.OfType(Of TextBox)().FirstOrDefault()
         If prompt IsNot Nothing Then
@@ -115,7 +128,6 @@ Friend NotInheritable Class Game
             Dim choice = If(buttons.Count > 1, Replies.Dequeue(), buttons(0).Text)
             buttons.First(Function(b) b.Text = choice).PerformClick()
         Else
-            Inspect?.Invoke(f)
             f.Close()
         End If
     End Sub
@@ -131,5 +143,6 @@ Friend NotInheritable Class Game
         Next
         Environment.CurrentDirectory = oldFolder
         Directory.Delete(Folder, True)
+        If failure IsNot Nothing Then Throw New InvalidOperationException("Inspecting a dialog failed", failure)
     End Sub
 End Class
