@@ -53,6 +53,7 @@ Public Class Form1
     Private lblLeft As Label
     Private lblClicks As Label
     Private lblBonus As Label
+    Private cbDifficulty As ComboBox
     Private uiFont As Font = New Font("Segoe UI", 11, FontStyle.Regular)
     Private uiLabelFont As Font = New Font("Segoe UI", 12, FontStyle.Bold)
 
@@ -112,13 +113,13 @@ Public Class Form1
         AddHandler btnScores.Click, AddressOf ShowHighScores
         leftFlow.Controls.AddRange({btnBury, btnReset, btnMap, btnScores})
 
-        Dim cbDifficulty As New ComboBox() With {
+        cbDifficulty = New ComboBox() With {
             .DropDownStyle = ComboBoxStyle.DropDownList,
             .Width = 120
         }
         cbDifficulty.Items.AddRange({"Easy", "Normal", "Hard", "Expert"})
-        ' The selection is set before the handler is attached, so startup does not fire
-        ' DifficultyChanged or save the setting.
+        ' The selection is set before the handler is attached, so this does not fire
+        ' DifficultyChanged or save the setting. ApplySavedSettings then shows the saved difficulty.
         cbDifficulty.SelectedItem = "Normal"
         AddHandler cbDifficulty.SelectedIndexChanged, AddressOf DifficultyChanged
         leftFlow.Controls.Add(cbDifficulty)
@@ -338,11 +339,6 @@ Public Class Form1
         remainingClicks -= 1
         If remainingClicks < 0 Then remainingClicks = 0
         UpdateClicksDisplay()
-        If remainingClicks <= 0 Then
-            MessageBox.Show("No more digs left! Round over.", "Out of Clicks")
-            EndGame()
-            Exit Sub
-        End If
 
         PlayDigSound()
 
@@ -361,9 +357,9 @@ Public Class Form1
                 Dim points = Math.Max(50, basePoints - timePenalty)
                 score += points
                 remainingClicks += 3                                 ' reward for a successful dig
-                ' When the scaled start count is above maxClicks, this cap can lower the count
-                ' after a find.
-                If remainingClicks > maxClicks Then remainingClicks = maxClicks
+                ' The reward stops at maxClicks, but a scaled start count above it is never
+                ' lowered by a find.
+                If remainingClicks > maxClicks Then remainingClicks = Math.Max(maxClicks, remainingClicks - 3)
                 UpdateClicksDisplay()
 
                 PlayFoundSound()
@@ -381,6 +377,12 @@ Public Class Form1
                 Exit For
             End If
         Next
+        ' Checked after the hit test, so a find on the last dig still counts. Running out is a
+        ' lost round, not a cleared level, so the game starts over.
+        If remainingClicks <= 0 Then
+            MessageBox.Show("No more digs left! Round over.", "Out of Clicks")
+            ResetGame(Nothing, Nothing)
+        End If
     End Sub
 
     Private Sub DigAnimation_Tick(sender As Object, e As EventArgs)
@@ -666,7 +668,7 @@ Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' If nothing is saved, hitRange stays at the undoubled treasureRadius and maxClicks at 30.
+    ''' If nothing is saved, Normal applies, as the difficulty list shows.
     ''' </summary>
     Private Sub ApplySavedSettings()
         ' On launch, restore last difficulty from user settings, if it exists
@@ -674,8 +676,11 @@ Public Class Form1
             Dim savedDifficulty As String = My.Settings.DifficultyLevel
             If Not String.IsNullOrEmpty(savedDifficulty) Then
                 currentDifficulty = savedDifficulty
-                SetDifficulty(currentDifficulty)
             End If
+            SetDifficulty(currentDifficulty)
+            ' Unless the name is Normal, this fires DifficultyChanged, which applies and saves it
+            ' again.
+            cbDifficulty.SelectedItem = currentDifficulty
         Catch
             ' If error/not present, do nothing
         End Try

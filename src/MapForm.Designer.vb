@@ -9,6 +9,8 @@ Partial Class MapForm
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            ' The map's treasure images keep their files open until disposed.
+            If disposing Then treasureImages.ForEach(Sub(img) img.Dispose())
         Finally
             MyBase.Dispose(disposing)
         End Try

@@ -19,7 +19,7 @@ Public Class LevelTests
             Assert.Equal("Difficulty x1.00", factor.Text)
             Assert.Equal(1, g.Field(Of Integer)("currentLevel"))
             Assert.Empty(g.Field(Of List(Of Point))("treasures"))
-            For Each shown In {"Score: 0", "Time: 0s", "Clicks Left: 30", "Treasures: 0"}
+            For Each shown In {"Score: 0", "Time: 0s", "Clicks Left: 50", "Treasures: 0"}
                 Assert.Equal(shown, g.Text(shown.Split(":"c)(0)))
             Next
         End Using
@@ -28,10 +28,11 @@ Public Class LevelTests
     <Fact>
     Public Sub RatingFollowsTheTimeAndTheFactorStaysWithinItsClamp()
         Using g As New Game()
-            ' Each level ends with all 30 digs left, so the rating rests on the seconds so far, here
-            ' chosen just past each bound: 24/29, 30/59, 36/119 and 42/141, plus 0.4.
+            ' Each level ends with all 50 digs left (51 after level 1), so the rating rests on the
+            ' seconds so far, here chosen just past each bound: 24/30 plus 0.408, then 30/59, 36/119
+            ' and 42/141, plus 0.4.
             g.Press("Bury")
-            Assert.Equal("Excellent (Speed & Efficiency) x1.25", ClearAt(g, 29))
+            Assert.Equal("Excellent (Speed & Efficiency) x1.25", ClearAt(g, 30))
             Assert.Equal("Good (Balanced) x1.44", ClearAt(g, 59))
             Assert.Equal("Fair x1.51", ClearAt(g, 119))
             Assert.Equal("Needs Improvement x1.36", ClearAt(g, 141))
@@ -39,8 +40,8 @@ Public Class LevelTests
             g.Press("Reset")
             g.Press("Bury")
             Assert.Equal("Needs Improvement x0.90", ClearAt(g, 100))
-            Assert.Equal("Needs Improvement x0.81", ClearAt(g, 120))
-            Assert.Equal("Needs Improvement x0.80", ClearAt(g, 150))
+            Assert.Equal("Needs Improvement x0.81", ClearAt(g, 128))
+            Assert.Equal("Needs Improvement x0.80", ClearAt(g, 201))
 
             g.Press("Reset")
             g.Press("Bury")

@@ -13,7 +13,7 @@ Public Class MapTests
             ' Points drawn clear of the other markers and of the legend in the box's lower right.
             Dim treasures = g.Field(Of List(Of Point))("treasures").ToList()
             Dim clear = Function(p As Point) p.X < box.Right - 110 OrElse p.Y < box.Bottom - 50
-            Dim alone = Function(p As Point) clear(onMap(p)) AndAlso treasures.All(Function(t) t = p OrElse Math.Abs(onMap(t).X - onMap(p).X) + Math.Abs(onMap(t).Y - onMap(p).Y) > 20)
+            Dim alone = Function(p As Point) clear(onMap(p)) AndAlso treasures.All(Function(t) t = p OrElse Math.Abs(onMap(t).X - onMap(p).X) + Math.Abs(onMap(t).Y - onMap(p).Y) > 30)
             Dim found = treasures.First(alone)
             Dim unfound = treasures.Last(alone)
             Dim miss = Enumerable.Range(1, 100).Select(Function(i) New Point(i * 37 Mod area.Width, i * 23 Mod area.Height)).First(Function(p) p.Y > 30 AndAlso alone(p))

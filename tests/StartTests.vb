@@ -11,7 +11,9 @@ Public Class StartTests
             Next
             Dim list = Game.All(g.Window).OfType(Of ComboBox)().Single()
             Assert.Equal({"Easy", "Normal", "Hard", "Expert"}, list.Items.Cast(Of String)())
-            For Each l In {"Time: 0s", "Score: 0", "Treasures: 0", "Clicks Left: 30", "Bonus: 4000"}
+            ' With nothing saved, Normal is shown and applies.
+            Assert.Equal("Normal", list.SelectedItem)
+            For Each l In {"Time: 0s", "Score: 0", "Treasures: 0", "Clicks Left: 50", "Bonus: 4000"}
                 Assert.Equal(l, g.Text(l))
             Next
         End Using
@@ -28,6 +30,9 @@ Public Class StartTests
         Assert.Equal("Hard", Game.UserSettings("DifficultyLevel"))
         Using g As New Game(keepSettings:=True)
             Assert.Equal("Clicks Left: 40", g.Text("Clicks Left"))
+            Assert.Equal("Hard", Game.All(g.Window).OfType(Of ComboBox)().Single().SelectedItem)
+            g.Choose("Normal")
+            Assert.Equal("Clicks Left: 50", g.Text("Clicks Left"))
         End Using
     End Sub
 End Class
