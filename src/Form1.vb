@@ -9,10 +9,6 @@ Imports System.Drawing.Drawing2D
 Public Class Form1
     ' Game Variables
     Private hitRange As Integer = treasureRadius
-    ''' <summary>
-    ''' This constant also sets the dig floor, the time penalty per second, the level base points
-    ''' and Expert's counts. Changing it shifts all of these.
-    ''' </summary>
     Private Const treasureRadius As Integer = 10
     Private treasureCount As Integer = 5
     Private rand As New Random()
@@ -229,8 +225,8 @@ Public Class Form1
         Dim treasureCountScaled As Integer = Math.Max(3, CInt(treasureCount * difficultyFactor))
         ' Worked numbers: treasureCount 5 and factor 1.25 give CInt(6.25) = 6 treasures and
         ' CInt(50 / 1.125) = 44 digs. At factor 0.8 this gives CInt(50 / 0.72) = 69 digs, which is
-        ' more than maxClicks. The digs never fall below treasureRadius.
-        Dim scaledMaxClicks As Integer = Math.Max(treasureRadius, CInt(maxClicks / (difficultyFactor * 0.9)))
+        ' more than maxClicks. The digs never fall below 10.
+        Dim scaledMaxClicks As Integer = Math.Max(10, CInt(maxClicks / (difficultyFactor * 0.9)))
 
         remainingClicks = scaledMaxClicks
         For i = 1 To treasureCountScaled
@@ -350,8 +346,7 @@ Public Class Form1
             ' radius.
             If distance < hitRange AndAlso Not foundTreasures.Contains(t) Then
                 foundTreasures.Add(t)
-                Dim difficultyBonusFactor = treasureRadius
-                Dim timePenalty = elapsedSeconds * difficultyBonusFactor
+                Dim timePenalty = elapsedSeconds * 10
                 ' At basePoints 1000, a find at 30 s is worth 700. From 95 s on, every find gets
                 ' the 50 floor.
                 Dim points = Math.Max(50, basePoints - timePenalty)
@@ -456,7 +451,7 @@ Public Class Form1
         ' next level.
         levelInProgress = False
 
-        Dim levelBasePoints = 30 + currentLevel * treasureRadius
+        Dim levelBasePoints = 30 + currentLevel * 10
         ' elapsedSeconds is reset only at level 1, so the ratio uses the total time across all
         ' levels. For example, level 1 gives levelBasePoints 40. At 40 s and 25 of 50 digs left,
         ' the score is 1.0*0.6 + 0.5*0.4 = 0.8, which falls in "Fair" and multiplies the factor by
@@ -654,8 +649,8 @@ Public Class Form1
                 basePoints = 1200
                 maxClicks = 40
             Case "Expert"
-                treasureCount = treasureRadius
-                hitRange = treasureRadius
+                treasureCount = 10
+                hitRange = 10
                 basePoints = 1500
                 maxClicks = 30
         End Select
