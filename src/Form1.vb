@@ -220,13 +220,12 @@ Public Class Form1
         ' Get level-difficulty parameters
         Dim areaW As Integer = Math.Max(200, gameArea.ClientSize.Width - 20)
         Dim areaH As Integer = Math.Max(120, gameArea.ClientSize.Height - 20)
-        Dim difficultyFactor = levelDifficultyFactor
 
-        Dim treasureCountScaled As Integer = Math.Max(3, CInt(treasureCount * difficultyFactor))
+        Dim treasureCountScaled As Integer = Math.Max(3, CInt(treasureCount * levelDifficultyFactor))
         ' Worked numbers: treasureCount 5 and factor 1.25 give CInt(6.25) = 6 treasures and
         ' CInt(50 / 1.125) = 44 digs. At factor 0.8 this gives CInt(50 / 0.72) = 69 digs, which is
         ' more than maxClicks. The digs never fall below 10.
-        Dim scaledMaxClicks As Integer = Math.Max(10, CInt(maxClicks / (difficultyFactor * 0.9)))
+        Dim scaledMaxClicks As Integer = Math.Max(10, CInt(maxClicks / (levelDifficultyFactor * 0.9)))
 
         remainingClicks = scaledMaxClicks
         For i = 1 To treasureCountScaled
