@@ -415,11 +415,9 @@ Public Class Form1
                 g.DrawImage(img, t.X - imgSize \ 2, t.Y - imgSize \ 2, imgSize, imgSize)
             Else
                 Using treasureBrush As New SolidBrush(Color.Gold)
-                    ' The ellipse is 20 px wide, which is 2 × treasureRadius, so it only stays
-                    ' centred on the point while the two match.
-                    g.FillEllipse(treasureBrush, t.X - treasureRadius, t.Y - treasureRadius, 20, 20)
+                    g.FillEllipse(treasureBrush, t.X - treasureRadius, t.Y - treasureRadius, treasureRadius * 2, treasureRadius * 2)
                 End Using
-                g.DrawEllipse(Pens.Black, t.X - treasureRadius, t.Y - treasureRadius, 20, 20)
+                g.DrawEllipse(Pens.Black, t.X - treasureRadius, t.Y - treasureRadius, treasureRadius * 2, treasureRadius * 2)
             End If
         Next
 
