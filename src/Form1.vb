@@ -425,7 +425,7 @@ Public Class Form1
         For Each a In digAnimations
             Dim alpha = 255 - a.Step * 15
             If alpha < 0 Then alpha = 0
-            Using ringP As New Pen(Color.FromArgb(alpha, 139, 69, 19), 2)
+            Using ringP As New Pen(Color.FromArgb(alpha, Color.SaddleBrown), 2)
                 g.DrawEllipse(ringP, a.Location.X - a.Radius, a.Location.Y - a.Radius, a.Radius * 2, a.Radius * 2)
             End Using
             If shovelIcon IsNot Nothing Then

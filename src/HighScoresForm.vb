@@ -276,8 +276,7 @@ Public Class HighScoresForm
             If glowStep <= 100 Then glowStep = 100 : glowIncreasing = True
         End If
 
-        ' 72, 61, 139 is DarkSlateBlue, so only the alpha varies.
-        lblRank.ForeColor = Color.FromArgb(glowStep, 72, 61, 139)
+        lblRank.ForeColor = Color.FromArgb(glowStep, Color.DarkSlateBlue)
     End Sub
 
     ''' <summary>
